@@ -10,20 +10,17 @@ Module cmdHTTP
             Dim httpResp As Net.HttpWebResponse
             httpReq = Net.HttpWebRequest.Create(strURL)
             httpResp = httpReq.GetResponse()
-            ' An empty response returns early, so no file is created.
-            If httpResp.ContentLength = 0 Then Return "Zero length file skipped."
+            ' An empty response is closed and returns early, so no file is created.
+            If httpResp.ContentLength = 0 Then httpResp.Close() : Return "Zero length file skipped."
             If httpResp.StatusCode = Net.HttpStatusCode.OK Then
                 If Not IO.Directory.Exists(filInfo.DirectoryName) Then IO.Directory.CreateDirectory(filInfo.DirectoryName)
-                Dim filStream As New IO.FileStream(filInfo.FullName, IO.FileMode.Create)
-                Dim tmpStream As IO.Stream = httpReq.GetResponse().GetResponseStream()
-                Do
-                    ' Copies in 1000-byte blocks until Read returns 0.
-                    intLength = tmpStream.Read(bytBuffer, 0, 1000)
-                    filStream.Write(bytBuffer, 0, intLength)
-                Loop While intLength <> 0
-                tmpStream.Close()
-                tmpStream.Dispose()
-                filStream.Close()
+                Using filStream As New IO.FileStream(filInfo.FullName, IO.FileMode.Create), tmpStream As IO.Stream = httpReq.GetResponse().GetResponseStream()
+                    Do
+                        ' Copies in 1000-byte blocks until Read returns 0.
+                        intLength = tmpStream.Read(bytBuffer, 0, 1000)
+                        filStream.Write(bytBuffer, 0, intLength)
+                    Loop While intLength <> 0
+                End Using
             End If
             httpResp.Close()
             Return httpResp.StatusDescription

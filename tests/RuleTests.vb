@@ -7,8 +7,11 @@ Public Class RuleTests
 
     <Fact>
     Public Sub httpGet_creates_no_file_for_an_empty_or_a_missing_one()
+        ' Three empty answers in a row: each must release its connection, or the third waits.
         IO.File.WriteAllBytes(srvFeed.strRoot & "/empty.bi5", {})
-        Assert.Equal("Zero length file skipped.", DukasCopier.httpGet(New IO.FileInfo(strData & "empty.bi5"), srvFeed.strURL & "empty.bi5"))
+        For intTry As Integer = 1 To 3
+            Assert.Equal("Zero length file skipped.", DukasCopier.httpGet(New IO.FileInfo(strData & "empty.bi5"), srvFeed.strURL & "empty.bi5"))
+        Next
         Assert.Contains("(404)", DukasCopier.httpGet(New IO.FileInfo(strData & "missing.bi5"), srvFeed.strURL & "missing.bi5"))
         Assert.False(IO.Directory.Exists(strData))
     End Sub
