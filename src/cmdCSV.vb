@@ -51,8 +51,8 @@ Module cmdCSV
             dtmDate.AddMilliseconds(int64time Mod 1000)
             ' Commas from comma-decimal locales become dots so they don't split CSV columns. Tick
             ' output writes field 1 before field 0 and field 3 before field 2.
-            If bolIsCandle Then oscRecords.Add(dtmDate.ToString("yyyy.MM.dd HH:mm:ss") & "," & Replace(arrDoubles(0), ",", ".") & "," & Replace(arrDoubles(1), ",", ".") & "," & Replace(arrDoubles(2), ",", ".") & "," & Replace(arrDoubles(3), ",", ".") & "," & arrDoubles(4)) _
-            Else oscRecords.Add(dtmDate.ToString("yyyy.MM.dd HH:mm:ss.fff") & "," & Replace(arrDoubles(1), ",", ".") & "," & Replace(arrDoubles(0), ",", ".") & "," & arrDoubles(3) & "," & arrDoubles(2))
+            If bolIsCandle Then oscRecords.Add(dtmDate.ToString("yyyy.MM.dd HH:mm:ss") & "," & Replace(arrDoubles(0), ",", ".") & "," & Replace(arrDoubles(1), ",", ".") & "," & Replace(arrDoubles(2), ",", ".") & "," & Replace(arrDoubles(3), ",", ".") & "," & Replace(arrDoubles(4), ",", ".")) _
+            Else oscRecords.Add(dtmDate.ToString("yyyy.MM.dd HH:mm:ss.fff") & "," & Replace(arrDoubles(1), ",", ".") & "," & Replace(arrDoubles(0), ",", ".") & "," & Replace(arrDoubles(3), ",", ".") & "," & Replace(arrDoubles(2), ",", "."))
             memTimeframe.Position += intChunk
         End While
         Return oscRecords

@@ -29,6 +29,7 @@ Public Class JobTests
 
     <Fact>
     Public Sub CSV_writes_the_downloaded_candles()
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE") ' a comma-decimal locale
         frmMain.btnDownload.PerformClick()
         frmMain.btnCSV.PerformClick()
         Assert.Equal({"2010.01.04 00:00:00,1.44,1.4401,1.4399,1.4402,12.5", "2010.01.04 00:01:00,1.4401,1.4402,1.44,1.4403,13.5"}, IO.File.ReadAllLines(strFiles & "EURUSD.csv"))

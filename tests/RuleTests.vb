@@ -31,6 +31,7 @@ Public Class RuleTests
     <Fact>
     Public Sub doCSV_writes_a_tick_as_time_bid_ask_and_volumes()
         ' A tick record: time, ask, bid, ask volume, bid volume.
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE") ' a comma-decimal locale
         srvFeed.makeBi5("/13h_ticks.bi5", {1262610001250, 1.4402, 1.44, 1.5, 2.5})
         Dim filCSV As IO.TextWriter = New IO.StringWriter()
         DukasCopier.doCSV(New IO.FileInfo(srvFeed.strRoot & "/13h_ticks.bi5"), filCSV)
