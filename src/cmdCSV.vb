@@ -1,6 +1,6 @@
 Module cmdCSV
     Public Sub doCSV(ByRef filInfo As IO.FileInfo, ByRef filCSV As IO.TextWriter)
-        Dim bytUnzipped() As Byte = CmdZIP.unZip(filInfo.FullName)
+        Dim bytUnzipped() As Byte = cmdZIP.unZip(filInfo.FullName)
         Dim oscCSV As New Specialized.StringCollection()
         Dim bolIsCandle As Boolean = InStr(filInfo.Name, "candles")
         oscCSV = binConvert(bytUnzipped, bolIsCandle)
