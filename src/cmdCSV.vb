@@ -37,11 +37,9 @@ Module cmdCSV
                 Next
             Next
             Dim arrDoubles As New ArrayList()
-            Dim int64time As Long, dblOpen, dblClose, dblLow, dblHigh, dblVolume As Double
+            Dim int64time As Long
             int64time = BitConverter.ToInt64(bytUnzipped, memTimeframe.Position)
             For i As Integer = 8 To intChunk - 8 Step 8
-                dblVolume = Nothing
-                dblOpen = dblVolume
                 arrDoubles.Add(BitConverter.ToDouble(bytUnzipped, memTimeframe.Position + i))
             Next
             ' Milliseconds since 1970 become an OLE date, which counts days from 1899-12-30; 25569
