@@ -4,12 +4,10 @@ Module cmdCSV
         Dim oscCSV As New Specialized.StringCollection()
         Dim bolIsCandle As Boolean = InStr(filInfo.Name, "candles")
         oscCSV = binConvert(bytUnzipped, bolIsCandle)
-        Dim strRecord As String, oseCSV As Specialized.StringEnumerator = oscCSV.GetEnumerator
-        While oseCSV.MoveNext
-            strRecord = oseCSV.Current
+        For Each strRecord As String In oscCSV
             filCSV.WriteLine(strRecord)
             filCSV.Flush()
-        End While
+        Next
     End Sub
 
     ''' <summary>
