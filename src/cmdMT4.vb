@@ -25,7 +25,7 @@ Module cmdMT4
                 IO.File.Delete(strMT4file)
             Next
         Catch
-            MsgBox(Err.Description, CType(MsgBoxStyle.Critical + MsgBoxStyle.OkOnly, MsgBoxStyle), Nothing)
+            MsgBox(Err.Description, MsgBoxStyle.Critical + MsgBoxStyle.OkOnly)
             Application.Exit()
         End Try
     End Sub
